@@ -135,6 +135,10 @@ Implements ElnetoInterfaceEngine.IModuleAPI
 
     Call SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, "AddInId", CStr(m_addInId))
 
+    ' Each migration runs once, while its flag is unset, before YSExplorerOpen registers hotkeys.
+    If GetSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, "FirstTimeRun", CStr(True)) Then ImportOldValues()
+    If GetSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, "FirstTimeRun4", CStr(True)) Then ConvertOldValues()
+
     IModuleAPI_YSStartup = 0
 
     Exit Function
@@ -305,7 +309,7 @@ ErrorHandler:
 
     For i As Integer = 1 To myHotkeyCount
 
-      mySavedKeystroke = GetSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, m_prefHotkeyKeystroke & i, CStr(vbKeyF5))
+      mySavedKeystroke = GetSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, m_prefHotkeyKeystroke & i, CStr(System.Windows.Forms.Keys.F5))
 
       Dim myKeystroke As HookLibrary.KeyStroke = ConvertToKeystroke(mySavedKeystroke)
 
@@ -1083,7 +1087,7 @@ ErrorHandler:
         SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, m_prefDebug, "False")
 
 
-        SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, m_prefEnableEditHotkey, "")
+        SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, m_prefEnableEditHotkey, "0")
 
         SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, m_prefHotkeyCount, "1")
 
@@ -1119,7 +1123,7 @@ ErrorHandler:
           SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, m_prefDebug, "False")
 
 
-          SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, m_prefEnableEditHotkey, "")
+          SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, m_prefEnableEditHotkey, "0")
 
           SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, m_prefHotkeyCount, "0")
 
