@@ -64,7 +64,7 @@ Namespace Microsoft.Office.Interop.Word
 
     Private ReadOnly m_document As Document
     Private ReadOnly m_start As Integer
-    Private m_end As Integer
+    Private ReadOnly m_end As Integer
 
     Friend Sub New(ByVal document As Document, ByVal start As Integer, ByVal [end] As Integer)
       m_document = document
@@ -86,12 +86,10 @@ Namespace Microsoft.Office.Interop.Word
 
     Public Sub InsertAfter(ByVal value As String)
       m_document.Insert(m_end, value)
-      m_end += value.Length
     End Sub
 
     Public Sub InsertParagraphBefore()
       m_document.Insert(m_start, vbCr)
-      m_end += 1
     End Sub
 
     ''' <summary>
@@ -122,7 +120,6 @@ Namespace Microsoft.Office.Interop.Word
         myGroupStarts = (t = "{")
       Next
       m_document.Insert(m_start, myText.ToString())
-      m_end += myText.Length
     End Sub
 
   End Class
