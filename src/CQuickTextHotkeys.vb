@@ -227,7 +227,7 @@ ErrorHandler:
 
 ErrorHandler:
 
-    Call ElnetoShared.CYSUtil.YSUtil_MsgBox("Error ocurred during shutdown.  Reason: " & Err.Description, vbOK, "QuickTextHotkeys.YSShutdown")
+    Call ElnetoShared.CYSUtil.YSUtil_MsgBox("Error ocurred during shutdown.  Reason: " & Err.Description, vbOKOnly, "QuickTextHotkeys.YSShutdown")
 
   End Function
 
@@ -278,7 +278,7 @@ ErrorHandler:
 
 ErrorHandler:
 
-    Call ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOK, "QuickTextHotkeys.SendMessage")
+    Call ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "QuickTextHotkeys.SendMessage")
 
   End Function
 
@@ -402,8 +402,8 @@ ErrorHandler:
 
         End If
 
-        ' The description is placed in an XML attribute without escaping, so <, > and & are
-        ' replaced by ~.
+        ' <, > and & in the description are replaced by ~. The title and the description are escaped
+        ' where they go into the ribbon XML.
         myDescription = Replace(myDescription, "<", "~")
         myDescription = Replace(myDescription, ">", "~")
         myDescription = Replace(myDescription, "&", "~")
@@ -414,8 +414,8 @@ ErrorHandler:
         ' The number after "QuickTextHotkeys-" is the snippet index.
         xmlentry = "            <button" & vbNewLine &
                 "              id=""QuickTextHotkeys-" & i & """" & vbNewLine &
-                "              label=""" & myTitle & """" & vbNewLine &
-                "              supertip=""" & myDescription & """" & vbNewLine &
+                "              label=""" & System.Security.SecurityElement.Escape(myTitle) & """" & vbNewLine &
+                "              supertip=""" & System.Security.SecurityElement.Escape(myDescription) & """" & vbNewLine &
                 "              tag=""QuickTextHotkeys""" & vbNewLine &
                 "              size=""large""" & vbNewLine &
                 "              getImage=""ElnetoGroup_GetImage""" & vbNewLine &
@@ -899,7 +899,7 @@ ErrorHandler:
 
 ErrorHandler:
 
-    Call ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOK, "QuickTextHotkeys.QuickTextInsert")
+    Call ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "QuickTextHotkeys.QuickTextInsert")
 
   End Function
 
@@ -1139,7 +1139,7 @@ ErrorHandler:
 
 ErrorHandler:
 
-    Call ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOK, "QuickTextHotkeys.EnsureSettings")
+    Call ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "QuickTextHotkeys.EnsureSettings")
 
   End Sub
 
@@ -1203,7 +1203,7 @@ ErrorHandler:
 
 ErrorHandler:
 
-    Call ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOK, "QuickTextHotkeys.ImportOldValues")
+    Call ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "QuickTextHotkeys.ImportOldValues")
 
   End Sub
 
@@ -1273,7 +1273,7 @@ ErrorHandler:
     Exit Sub
 
 ErrorHandler:
-    Call ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOK, "QuickTextHotkeys.ImportOldValues")
+    Call ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "QuickTextHotkeys.ImportOldValues")
 
   End Sub
   ''' <summary>

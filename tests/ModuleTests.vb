@@ -140,14 +140,15 @@ Public Class ModuleTests
     Snippet("F6", "<b>&" & New String("x"c, 60), "Subject", "True")
     Snippet("F7", "body text", "Top Of Body", "False")
     Snippet("F8", "more", "Current Position", "True")
+    Setting("Title3", "Q&A <3>")
     Start()
     Compose()
     Assert.Equal({"&Quick Text Hotkeys"}, m_engine.Menus.Select(Function(m) m.Caption))
     Assert.Equal({(1, "Quick Text Hotkeys"), (1, "Insert into subject: ~b~~" & New String("x"c, 46)), (3, "Insert into body: more")},
                  m_engine.Buttons.Select(Function(b) (b.Id, b.Caption)))
-    Dim ribbon As String = GetSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle(), "ElnetoSoftware", "RibbonQuickTextHotkeysFrontTab")
-    Assert.Contains("id=""QuickTextHotkeys-3""", ribbon)
-    Assert.DoesNotContain("QuickTextHotkeys-2", ribbon)
+    Dim ribbon = Xml.Linq.XElement.Parse("<group>" & GetSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle(), "ElnetoSoftware", "RibbonQuickTextHotkeysFrontTab") & "</group>")
+    Assert.Equal({("QuickTextHotkeys-1", "Quick Text", "Insert into subject: ~b~~" & New String("x"c, 46)), ("QuickTextHotkeys-3", "Q&A <3>", "Insert into body: more")},
+                 ribbon.Elements().Select(Function(b) (b.@id, b.@label, b.@supertip)))
   End Sub
 
   <Fact>
