@@ -572,7 +572,7 @@ ErrorHandler:
 
     ' Environment.TickCount turns negative after about 24.9 days of uptime. Masking with
     ' &H7FFFFFFF keeps both values non-negative, so the subtraction below cannot overflow.
-    Dim myTickCount As Integer = CInt(CInt(Environment.TickCount) And &H7FFFFFFF)
+    Dim myTickCount As Integer = Environment.TickCount And &H7FFFFFFF
 
     ' Calls less than 1000 ms apart are treated as one keystroke delivered twice. For example,
     ' last = 5000 and now = 5600 gives 600, so this call is skipped. The check covers button
