@@ -375,7 +375,7 @@ ErrorHandler:
 
     Dim myHotkeyCount As Integer = GetSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, m_prefHotkeyCount, CStr(0))
 
-    Dim myUIEnabledFrontTab As String = False
+    Dim myUIEnabledFrontTab As Boolean = False
 
     For i As Integer = 1 To myHotkeyCount
 
