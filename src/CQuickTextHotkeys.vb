@@ -636,7 +636,7 @@ ErrorHandler:
       ' including a missing item, are passed over.
       On Error Resume Next
 
-      Dim subjectTextToInsert As String
+      Dim mySubject As String
 
       Dim myOlApp As Outlook.Application = m_engine.olApp
       Dim newOlInspector As Outlook.Inspector = myOlApp.ActiveInspector()
@@ -656,14 +656,14 @@ ErrorHandler:
 
       Call myItem.Save()
 
-      subjectTextToInsert = myItem.Subject
+      mySubject = myItem.Subject
 
       Dim myPosition As Integer
 
       ' The text is added only if the subject does not already contain it, ignoring case, so
       ' pressing the hotkey again adds no second copy. InStr returns 1 for empty search text, so
       ' an empty snippet never changes the subject.
-      myPosition = InStr(subjectTextToInsert, mytextToInsert, vbTextCompare)
+      myPosition = InStr(mySubject, mytextToInsert, vbTextCompare)
 
       If myPosition = 0 Then
 
@@ -672,11 +672,11 @@ ErrorHandler:
         If myPlacementWanted.Contains("SubjectAfter") Then
 
 
-          myItem.Subject = subjectTextToInsert & mytextToInsert
+          myItem.Subject = mySubject & mytextToInsert
 
         Else
 
-          myItem.Subject = mytextToInsert & subjectTextToInsert
+          myItem.Subject = mytextToInsert & mySubject
 
         End If
 
@@ -923,15 +923,15 @@ ErrorHandler:
 
       Dim myStoredVersion As String
 
-      Dim myStoredVersion2 As String
+      Dim myDllVersion As String
 
       myStoredVersion = GetSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, "QTHVersion", "") ' Get the stored version
 
-      myStoredVersion2 = Me.Version ' Get the dll version
+      myDllVersion = Me.Version ' Get the dll version
 
       ' A version change for these users sets InitializeValuesWanted again, so the presets are
       ' rewritten after each upgrade. Any edits to those snippets are lost.
-      If myStoredVersion = "" Or myStoredVersion <> myStoredVersion2 Then
+      If myStoredVersion = "" Or myStoredVersion <> myDllVersion Then
 
         SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle, m_section, "QTHVersion", Me.Version)
 
@@ -1061,9 +1061,9 @@ ErrorHandler:
           myDescription = Replace(myDescription, ">", "~")
           myDescription = Replace(myDescription, "&", "~")
 
-          Dim xmlentry2 As String
+          Dim xmlentry As String
 
-          xmlentry2 = "            <button" & vbNewLine &
+          xmlentry = "            <button" & vbNewLine &
                 "              id=""QuickTextHotkeys-" & i & """" & vbNewLine &
                 "              label=""" & myTitle & """" & vbNewLine &
                 "              supertip=""" & myDescription & """" & vbNewLine &
@@ -1073,7 +1073,7 @@ ErrorHandler:
                 "              onAction=""ElnetoGroup_ButtonClick""" & vbNewLine &
                 "             />" & vbNewLine
 
-          xmlButtonsFrontTab = xmlButtonsFrontTab & xmlentry2
+          xmlButtonsFrontTab = xmlButtonsFrontTab & xmlentry
 
         Next
 
